@@ -385,7 +385,7 @@ Public Class DAVClient
                 sBody &= "</D:searchrequest>"
 
             Else
-                CustomHeaders.AddEntry("Depth", "1", False)
+                CustomHeaders.Serialise.Set("Depth", "1")
 
                 sBody = "<A:propfind xmlns:A=" + Chr(34) + "DAV:" + Chr(34) + ">"
                 sBody &= "<A:prop>"
