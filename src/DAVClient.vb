@@ -162,7 +162,7 @@ Public Class DAVClient
 
         GetXMLNodeURI(oXMLDoc.SelectSingleNode("//D:response/D:href", oNSManager), DAVObject.URI)
         GetXMLNodeURI(oXMLDoc.SelectSingleNode("//D:current-user-principal/D:href", oNSManager), DAVObject.CurrentUserPrincipal)
-        GetXMLNodeURI(oXMLDoc.SelectSingleNode("//D:current-user-principal/D:href", oNSManager), DAVObject.PrincipalURL)
+        GetXMLNodeURI(oXMLDoc.SelectSingleNode("//D:principal-URL/D:href", oNSManager), DAVObject.PrincipalURL)
 
         GetXMLNodeURI(oXMLDoc.SelectSingleNode("//A:addressbook-home-set/D:href", oNSManager), DAVObject.AddressBookHomeSet)
         GetXMLNodeURI(oXMLDoc.SelectSingleNode("//C:calendar-home-set/D:href", oNSManager), DAVObject.CalendarHomeSet)
@@ -174,8 +174,8 @@ Public Class DAVClient
         ' Determine if the container supports 
         '    Events OR Tasks (or both)
 
-        DAVObject.bSupportsTasks = Not oXMLDoc.SelectSingleNode("//C:supported-calendar-component-set/C:comp[name='VTODO']", oNSManager) Is Nothing
-        DAVObject.bSupportsEvents = Not oXMLDoc.SelectSingleNode("//C:supported-calendar-component-set/C:comp[name='VEVENT']", oNSManager) Is Nothing
+        DAVObject.bSupportsTasks = Not oXMLDoc.SelectSingleNode("//C:supported-calendar-component-set/C:comp[@name='VTODO']", oNSManager) Is Nothing
+        DAVObject.bSupportsEvents = Not oXMLDoc.SelectSingleNode("//C:supported-calendar-component-set/C:comp[@name='VEVENT']", oNSManager) Is Nothing
         DAVObject.bIsCollection = False
 
         If Not oXMLDoc.SelectSingleNode("//D:resourcetype/D:collection", oNSManager) Is Nothing Then

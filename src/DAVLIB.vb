@@ -139,10 +139,11 @@ Public Class DAVURI
 
 
             Path = m.Groups(5).Value
+            QueryString = m.Groups(7).Value
 
         End If
 
-        Return s
+        Return Me
     End Function
 
     Public Function GetURL() As String
