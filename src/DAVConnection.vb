@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.IO
-
 ''' <summary>
 ''' How IssueRequest treats a redirect reply. Both follow the Location header, resending the same
 ''' verb, body and credentials.
@@ -65,9 +62,9 @@ Public Class DAVConnection
         Dim sURL As String = GetRequestURL(request.URI)
 
         For iRedirect As Integer = 0 To maxRedirections
-            Dim webResponse As HttpWebResponse = Nothing
+            Dim webResponse As Net.HttpWebResponse = Nothing
             Try
-                Dim webRequest As HttpWebRequest = DirectCast(Net.WebRequest.Create(sURL), HttpWebRequest)
+                Dim webRequest As Net.HttpWebRequest = DirectCast(Net.WebRequest.Create(sURL), Net.HttpWebRequest)
                 webRequest.Method = request.Verb
                 webRequest.AllowAutoRedirect = False
                 webRequest.Headers("Authorization") = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(UserName & ":" & Password))
@@ -85,14 +82,14 @@ Public Class DAVConnection
                 If Not String.IsNullOrEmpty(request.Body) Then
                     Dim arrBody As Byte() = Text.Encoding.UTF8.GetBytes(request.Body)
                     webRequest.ContentLength = arrBody.Length
-                    Using oStream As Stream = webRequest.GetRequestStream()
+                    Using oStream As IO.Stream = webRequest.GetRequestStream()
                         oStream.Write(arrBody, 0, arrBody.Length)
                     End Using
                 End If
 
-                webResponse = DirectCast(webRequest.GetResponse(), HttpWebResponse)
-            Catch ex As WebException
-                webResponse = TryCast(ex.Response, HttpWebResponse)
+                webResponse = DirectCast(webRequest.GetResponse(), Net.HttpWebResponse)
+            Catch ex As Net.WebException
+                webResponse = TryCast(ex.Response, Net.HttpWebResponse)
             Catch ex As Exception
                 webResponse = Nothing
             End Try
@@ -107,7 +104,7 @@ Public Class DAVConnection
             Using webResponse
                 davResponse.StatusCode = CInt(webResponse.StatusCode)
                 davResponse.Headers = webResponse.Headers
-                Using oReader As New StreamReader(webResponse.GetResponseStream())
+                Using oReader As New IO.StreamReader(webResponse.GetResponseStream())
                     davResponse.Body = oReader.ReadToEnd()
                 End Using
             End Using

@@ -1,5 +1,3 @@
-Imports System.IO
-
 Public Class CardPropertyTests
 
     <Fact>
@@ -25,14 +23,14 @@ Public Class CardPropertyTests
 
     <Fact>
     Public Sub InlineImageSerialisesFoldedBase64()
-        Dim sFile As String = Path.GetTempFileName()
+        Dim sFile As String = IO.Path.GetTempFileName()
         Dim arrData As Byte() = Enumerable.Range(0, 100).Select(Function(i) CByte(i)).ToArray()
-        File.WriteAllBytes(sFile, arrData)
+        IO.File.WriteAllBytes(sFile, arrData)
         Try
             Dim sExpected As String = Convert.ToBase64String(arrData).Insert(76, vbCrLf & vbTab)
             Assert.Equal(sExpected, New VDataInlineImageProperty(sFile).Serialise())
         Finally
-            File.Delete(sFile)
+            IO.File.Delete(sFile)
         End Try
         Assert.Equal("", New VDataInlineImageProperty(sFile).Serialise())
     End Sub

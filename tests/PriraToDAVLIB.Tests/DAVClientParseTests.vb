@@ -1,10 +1,8 @@
-Imports System.Xml
-
 Public Class DAVClientParseTests
 
     <Fact>
     Public Sub ParseObjectPropertiesReadsPrincipalUrlAndComponentSet()
-        Dim oDoc As New XmlDocument
+        Dim oDoc As New Xml.XmlDocument
         oDoc.LoadXml("<D:multistatus xmlns:D=""DAV:"" xmlns:C=""urn:ietf:params:xml:ns:caldav""><D:response><D:href>/dav/cal/</D:href><D:propstat><D:prop>" &
                      "<D:current-user-principal><D:href>/dav/alice/</D:href></D:current-user-principal>" &
                      "<D:principal-URL><D:href>/dav/principals/users/alice/</D:href></D:principal-URL>" &
