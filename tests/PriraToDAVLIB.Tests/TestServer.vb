@@ -6,12 +6,12 @@ Public Module TestServer
     Public ReadOnly Port As Integer = CInt(If(Environment.GetEnvironmentVariable("DAV_PORT"), "8008"))
     Public ReadOnly UserName As String = "admin"
     Public ReadOnly Password As String = If(Environment.GetEnvironmentVariable("DAV_PASSWORD"), "davlib-admin")
-    Public ReadOnly EntryPoint As String = "/caldav.php/"
+    Public Const EntryPoint As String = "/caldav.php/"
     ''' <summary>admin's e-mail address in DAViCal, the free/busy attendee.</summary>
     Public ReadOnly UserAddress As String = "calendars@example.net"
 
-    Public Function NewClient(Optional ByVal sEntryPoint As String = "/caldav.php/", Optional ByVal sPassword As String = Nothing) As DAVClient
-        Dim client As New DAVClient(Host, Port, False, UserName, If(sPassword, Password), sEntryPoint)
+    Public Function NewClient(Optional ByVal sEntryPoint As String = EntryPoint) As DAVClient
+        Dim client As New DAVClient(Host, Port, False, UserName, Password, sEntryPoint)
         client.FetchFolders()
         Return client
     End Function
