@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Installs (once) and starts a DAViCal CalDAV/CardDAV server on 127.0.0.1 for the tests and the
-# example, creates admin's calendar and address book, and leaves the server running.
+# example, creates admin's calendar, address book and gal/ directory, and leaves the server running.
 # Settings: DAV_PORT (8008), DAV_PASSWORD (davlib-admin), the admin password set at creation.
 set -euo pipefail
 PORT=${DAV_PORT:-8008}
@@ -29,6 +29,12 @@ fi
 
 # Admin's collections; a 405 means they exist already.
 curl -s -o /dev/null -w "MKCALENDAR %{http_code}\n" -u "admin:$PASSWORD" -X MKCALENDAR "$URL/caldav.php/admin/calendar/"
-curl -s -o /dev/null -w "MKCOL %{http_code}\n" -u "admin:$PASSWORD" -X MKCOL -H "Content-Type: application/xml" \
-    --data '<?xml version="1.0" encoding="utf-8"?><D:mkcol xmlns:D="DAV:" xmlns:C="urn:ietf:params:xml:ns:carddav"><D:set><D:prop><D:resourcetype><D:collection/><C:addressbook/></D:resourcetype></D:prop></D:set></D:mkcol>' \
-    "$URL/caldav.php/admin/addresses/"
+for BOOK in addresses gal; do
+    curl -s -o /dev/null -w "MKCOL $BOOK %{http_code}\n" -u "admin:$PASSWORD" -X MKCOL -H "Content-Type: application/xml" \
+        --data '<?xml version="1.0" encoding="utf-8"?><D:mkcol xmlns:D="DAV:" xmlns:C="urn:ietf:params:xml:ns:carddav"><D:set><D:prop><D:resourcetype><D:collection/><C:addressbook/></D:resourcetype></D:prop></D:set></D:mkcol>' \
+        "$URL/caldav.php/admin/$BOOK/"
+done
+# gal/ is admin's directory: the principal names it as its directory-gateway.
+curl -s -o /dev/null -w "PROPPATCH %{http_code}\n" -u "admin:$PASSWORD" -X PROPPATCH -H "Content-Type: application/xml" \
+    --data '<?xml version="1.0" encoding="utf-8"?><D:propertyupdate xmlns:D="DAV:" xmlns:V="urn:ietf:params:xml:ns:carddav"><D:set><D:prop><V:directory-gateway><D:href>/caldav.php/admin/gal/</D:href></V:directory-gateway></D:prop></D:set></D:propertyupdate>' \
+    "$URL/caldav.php/admin/"

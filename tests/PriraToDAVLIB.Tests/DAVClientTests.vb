@@ -116,6 +116,25 @@ Public Class DAVClientTests
     End Sub
 
     <Fact>
+    Public Sub DirectoryFromPrincipalGatewayListsItsCards()
+        Dim client As DAVClient = NewClient("/caldav.php/admin/")
+        Dim directory As DAVFolder = client.GetFolder("$GAL", False)
+        Assert.Equal(DAVContainerType.Directory, directory.DAVFolderType)
+        Assert.Equal("/caldav.php/admin/gal/", directory.URI.Path)
+        Dim created As New List(Of String)
+        For Each sName As String In {"Ada", "Alan"}
+            created.Add(directory.CreateItem(New VCard(sName, "Directory")).ItemId)
+        Next
+        Try
+            Assert.Equal(DAVResult.Success, client.getContactItems(directory, Nothing, True))
+            Assert.Contains("N:Directory;Ada;;;", directory.Items.Find(Function(i) i.ItemId = created(0)).Data)
+            Assert.Contains("N:Directory;Alan;;;", directory.Items.Find(Function(i) i.ItemId = created(1)).Data)
+        Finally
+            created.ForEach(Sub(id) directory.DeleteItem(id))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PollSeesAnAddedItemAndExpiresWithoutChange()
         Dim client As DAVClient = NewClient()
         Dim calendar As DAVFolder = client.GetFolder("Calendar")
