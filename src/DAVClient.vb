@@ -850,6 +850,9 @@ Public Class DAVClient
                                 NormaliseCrLf(oCalItem.Data)
                         End Select
 
+                    Else
+                        ' A status-only entry, such as a 404 for a missing item, holds no item.
+                        Continue For
                     End If
 
                     GetXMLNodeString(oTempNode.SelectSingleNode("D:getetag", oNSManager), oCalItem.ChangeTag)
@@ -927,10 +930,11 @@ Public Class DAVClient
 
                 For Each sItem As String In ItemList
                     Dim sItemPath As String = DAVFolder.URI.Path
-                    ' Item names are relative to the folder and go into the XML as given. Folder
-                    ' "/cal/home" and "a.ics" give "/cal/home/a.ics".
+                    ' Item names are relative to the folder and are the decoded ItemIds, so they
+                    ' are escaped for the href. Folder "/cal/home" and "a 1.ics" give
+                    ' "/cal/home/a%201.ics".
                     If Not DAVFolder.URI.Path.EndsWith("/") Then sItemPath &= "/"
-                    sItemPath &= sItem
+                    sItemPath &= Uri.EscapeDataString(sItem)
 
                     sBody &= "<A:href xmlns:A=" + Chr(34) + "DAV:" + Chr(34) + ">" & sItemPath & "</A:href>"
 
@@ -1031,7 +1035,8 @@ Public Class DAVClient
         For Each sItem As String In ItemList
             Dim sItemPath As String = DAVFolder.URI.Path
             If Not DAVFolder.URI.Path.EndsWith("/") Then sItemPath &= "/"
-            sItemPath &= sItem
+            ' Names are the decoded ItemIds, so they are escaped again for the href.
+            sItemPath &= Uri.EscapeDataString(sItem)
 
             sBody &= "<A:href xmlns:A=" + Chr(34) + "DAV:" + Chr(34) + ">" & sItemPath & "</A:href>"
 
@@ -1091,12 +1096,11 @@ Public Class DAVClient
                     ' Batches are appended to DAVFolder.Items, so entries already there before the
                     ' call are kept.
                     For Each CurEntry In tmpList
-                        ReportList.Add(CurEntry.ItemId)
-
-                        ' The batch is sent once the list grows past BatchSize, so each request
-                        ' carries BatchSize + 1 names. With the default of 50, a folder of 120
-                        ' contacts goes out as 51 and 51, and the last 18 are sent by the request
-                        ' below.
+                        ' The batch is sent once the list has grown past BatchSize, before the
+                        ' next name is added, so each request carries BatchSize + 1 names and the
+                        ' last batch is always left for the request below. With the default of 50,
+                        ' a folder of 120 contacts goes out as 51 and 51, and the last 18 are sent
+                        ' by the request below.
                         If ReportList.Count > BatchSize Then
                             sBody = FormatMultiGetRequest(DAVFolder, ReportList)
 
@@ -1110,6 +1114,7 @@ Public Class DAVClient
                             End If
                             ReportList.Clear()
                         End If
+                        ReportList.Add(CurEntry.ItemId)
                     Next
 
                     If ReportList.Count > 0 Then
@@ -1286,8 +1291,8 @@ Public Class DAVClient
         Dim davRequest As New DAVHTTPRequest(Me, "DELETE", DAVURI, Nothing, String.Empty)
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         Dim iResult As DAVResult = davResponse.Result
-        targetItem.URI.StatusCode = DAVURI.StatusCode
-        targetItem.URI.LastError = DAVURI.LastError
+        targetItem.URI.StatusCode = davResponse.StatusCode
+        targetItem.URI.LastError = davResponse.LastError
 
         Return iResult
     End Function
@@ -1412,12 +1417,12 @@ Public Class DAVClient
         sBody &= "PRODID:-//PRIRATO Pty. Ltd.//DAV Client//EN" & vbCrLf
         sBody &= "METHOD:REQUEST" & vbCrLf
         sBody &= "BEGIN:VFREEBUSY" & vbCrLf
-        sBody &= "DTSTAMP:" & Now.ToString("yyyyMMddTHHmmss") & "Z" & vbCrLf
+        sBody &= "DTSTAMP:" & Now.ToUniversalTime.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture) & "Z" & vbCrLf
         sBody &= "ORGANIZER:mailto:" & sUserAddress & vbCrLf
         ' "Z" is appended to the times as they are, so RangeStart and RangeEnd must already be in
         ' UTC.
-        sBody &= "DTSTART:" & RangeStart.ToString("yyyyMMddTHHmmss") & "Z" & vbCrLf
-        sBody &= "DTEND:" & RangeEnd.ToString("yyyyMMddTHHmmss") & "Z" & vbCrLf
+        sBody &= "DTSTART:" & RangeStart.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture) & "Z" & vbCrLf
+        sBody &= "DTEND:" & RangeEnd.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture) & "Z" & vbCrLf
         sBody &= "UID:" & sUserAddress & vbCrLf
         sBody &= "ATTENDEE:mailto:" & sUserAddress & vbCrLf
         sBody &= "END:VFREEBUSY" & vbCrLf
@@ -1443,7 +1448,7 @@ Public Class DAVClient
             sBody = ""
             sBody &= "<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "utf-8" + Chr(34) + " ?>"
             sBody &= "<C:free-busy-query xmlns:D=" + Chr(34) + "DAV:" + Chr(34) + " xmlns:C=" + Chr(34) + "urn:ietf:params:xml:ns:caldav" + Chr(34) + ">"
-            sBody &= "<C:time-range start=" + Chr(34) + RangeStart.ToString("yyyyMMddTHHmmss") + "Z" + Chr(34) + " end=" + Chr(34) + RangeEnd.ToString("yyyyMMddTHHmmss") + "Z" + Chr(34) + "/>"
+            sBody &= "<C:time-range start=" + Chr(34) + RangeStart.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture) + "Z" + Chr(34) + " end=" + Chr(34) + RangeEnd.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture) + "Z" + Chr(34) + "/>"
             sBody &= "</C:free-busy-query>"
 
             RequestSerialisation = New BasicHeaderBuilder
@@ -1455,6 +1460,8 @@ Public Class DAVClient
             DAVRequest.Headers = RequestSerialisation.Serialise
             Dim DAVResponse2 As DAVHTTPResponse = IssueRequest(DAVRequest, RequestRedirections.AllowRedirections, 5)
             iResult = DAVResponse2.Result
+            ' The free-busy-query reply is the VFREEBUSY calendar itself, not a schedule-response.
+            If iResult = DAVResult.Success Then FreeBusyResponse.Response = DAVResponse2.Body
 
         End If
 

@@ -46,8 +46,8 @@ Public Module VDataUtility
                 sPair = sAttribute.Split(New Char() {"="c}, 2)
                 If sPair.Length = 1 Then
                     dicAttributes.Add(sPair(0), "")
-                ElseIf sPair(1).StartsWith("""") And sPair(1).EndsWith("""") Then
-                    dicAttributes.Add(sPair(0), sPair(1).TrimStart(New Char() {""""c}).TrimEnd(New Char() {""""c}).Replace("\""", """"))
+                ElseIf sPair(1).Length > 1 And sPair(1).StartsWith("""") And sPair(1).EndsWith("""") Then
+                    dicAttributes.Add(sPair(0), sPair(1).Substring(1, sPair(1).Length - 2).Replace("\""", """"))
                 Else
                     dicAttributes.Add(sPair(0), sPair(1))
                 End If
@@ -88,9 +88,9 @@ Public Module VDataUtility
             If bRoundDate Then
                 dt = RoundDate(dt)
             End If
-            sResult = dt.ToString("yyyyMMdd")
+            sResult = dt.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
         Else
-            sResult = dt.ToString("yyyyMMddTHHmmss")
+            sResult = dt.ToString("yyyyMMddTHHmmss", Globalization.CultureInfo.InvariantCulture)
             ' "Z" is added only to UTC values when no offset was applied. All-day dates never get
             ' it.
             If lOffset = 0 AndAlso dt.Kind = DateTimeKind.Utc Then

@@ -166,7 +166,7 @@ Public Class VDataSection
         ' At least one value must exist, otherwise the index is out of range.
         Dim kv As KeyValuePair(Of String, VDataValue) = Values(Values.Count - 1)
         Values.Remove(Values(Values.Count - 1))
-        Dim kv2 As New KeyValuePair(Of String, VDataValue)(kv.Key, New VDataValue(kv.Value.Value & sData))
+        Dim kv2 As New KeyValuePair(Of String, VDataValue)(kv.Key, New VDataValue(kv.Value.Value & sData, kv.Value.Attributes))
         Values.Add(kv2)
 
     End Sub
@@ -248,15 +248,15 @@ Public Class VDataSection
 
         Next
 
-        ' When True, every value with this label is removed whatever its attributes. When False,
-        ' only values whose attributes contain sAttributes (ignoring case) are removed, and an
-        ' empty sAttributes still removes them all.
+        ' When True, only values whose attributes contain sAttributes (ignoring case) are removed,
+        ' and an empty sAttributes still removes them all. When False, every value with this label
+        ' is removed whatever its attributes.
         If bMatchAttributes Then
             'When adding an ATTACH, we can have multiple ATTACH values, so need to be able to specify attributes as a match filter.
             'But attributes are also used to deciide the correct value
-            vdSection.RemoveValue(arrLabels(arrLabels.GetUpperBound(0)), "")
-        Else
             vdSection.RemoveValue(arrLabels(arrLabels.GetUpperBound(0)), sAttributes)
+        Else
+            vdSection.RemoveValue(arrLabels(arrLabels.GetUpperBound(0)), "")
         End If
 
         'Escape line-feeds
@@ -305,8 +305,8 @@ Public Class VDataSection
 
         Dim arrLabels As String() = Split(sLabel, ".")
 
-        ' Only the first path element selects a section. The value is then looked up in that
-        ' section by the last element.
+        ' Each path element but the last selects a section inside the one before. The value is
+        ' then looked up in the last of them by the last element.
         If arrLabels.Length > 1 Then
 
             Dim vdSection As VDataSection = Me
@@ -317,6 +317,8 @@ Public Class VDataSection
 
                 If vdSectionList.Count <= 0 Then
                     Exit For 'section not found
+                ElseIf i < arrLabels.Length - 2 Then
+                    vdSection = vdSectionList(0).Value
                 Else
                     Try
                         ' When nothing matches, Find returns a default pair whose Value is
@@ -347,10 +349,10 @@ Public Class VDataSection
     ''' Replaces "\n" by CR-LF, "\," by "," and "\\" by "\"
     ''' </summary>
     Public Overloads Shared Function UnEscapeVDataValue(ByVal sVal As String) As String
-        ' The order is fixed: "x\ny\,z" becomes "x" CR-LF "y,z".
-        Dim sOutput As String = Replace(sVal, "\n", vbCrLf)
-        sOutput = Replace(sOutput, "\,", ",")
-        sOutput = Replace(sOutput, "\\", "\")
+        ' One pass, so an escaped backslash is not read again: "x\ny\,z" becomes "x" CR-LF "y,z",
+        ' and "c:\\new" becomes "c:\new".
+        If sVal Is Nothing Then Return sVal
+        Dim sOutput As String = RegularExpressions.Regex.Replace(sVal, "\\([\\,n])", Function(m) If(m.Groups(1).Value = "n", vbCrLf, m.Groups(1).Value))
         Return sOutput
     End Function
 
@@ -473,7 +475,7 @@ Public Class VDataSection
             If Not String.IsNullOrEmpty(kv.Key) Then
                 Dim bEmpty As Boolean = String.IsNullOrEmpty(kv.Value.Value)
 
-                If Not bWriteEmptyValues OrElse (Not bEmpty) Then
+                If bWriteEmptyValues OrElse (Not bEmpty) Then
 
                     Dim bNonCaledarVData As Boolean = (kv.Key = "ATTACH") 'Don't write an empty attachment
 
@@ -487,7 +489,7 @@ Public Class VDataSection
                         If bEncodeFor8Bit AndAlso StringContainsExtendedCharacters(kv.Value.Value) Then
                             sVData &= ";ENCODING=QUOTED-PRINTABLE"
                             sVData &= ":" & VDataUtility.QuotedPrintable.Encode(System.Text.Encoding.UTF8.GetBytes(kv.Value.Value), True) & vbCrLf
-                        ElseIf kv.Value.Value.Contains(vbLf) Then
+                        ElseIf Not bEmpty AndAlso kv.Value.Value.Contains(vbLf) Then
                             If String.IsNullOrEmpty(kv.Value.Attributes) OrElse Not kv.Value.Attributes.ToUpperInvariant.Contains("ENCODING=") Then
                                 sVData &= ";ENCODING=QUOTED-PRINTABLE"
                                 sVData &= ":" & VDataUtility.QuotedPrintable.Encode(System.Text.Encoding.UTF8.GetBytes(kv.Value.Value), True) & vbCrLf

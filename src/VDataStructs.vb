@@ -21,7 +21,7 @@ Public Class VRecurrence
     '*           day_of_the_week in a given year and month. Ex: The 2nd Wednesday in March
     '*           of 2005 would be 3/9/2005.   If nth is negative, then the result is counted
     '*           from the end of the month.  Ex: Third to Last Wednesday in March of 2005
-    '*           would be 3/23/2005.
+    '*           would be 3/16/2005.
     '* Inputs:	int year            Year (We need the year for Leap Year)
     '*           int month           Month (Any int from 1-12)
     '*           int nth             Nth instance (has to be 1-5, and 0 not valid)  Negative
@@ -40,10 +40,10 @@ Public Class VRecurrence
     Public Shared Function FindTheNthSpecificWeekday(ByVal year As Integer, ByVal month As Integer, ByVal nth As Integer, ByVal day_of_the_week As DayOfWeek) As Date
         Dim ResultDate As Date
         Dim iIncrementalValue As Integer
-        ' An out-of-range month falls back to January, and an nth outside -5..5 falls back to 1,
-        ' instead of raising an error.
+        ' An out-of-range month falls back to January, and an nth of 0 or outside -5..5 falls back
+        ' to 1, instead of raising an error.
         If month < 1 Or month > 12 Then month = 1
-        If nth < -5 Or nth > 5 Then nth = 1
+        If nth < -5 Or nth > 5 Or nth = 0 Then nth = 1
         Try
             If nth < 0 Then
                 'counting backwards from the end of the month set our start parameters
@@ -77,6 +77,9 @@ Public Class VRecurrence
 
             'if the month changes at any time, we did it wrong
             If Not ResultDate.Month = month Then
+                ' A fifth that the month lacks steps back a week: the 5th gives the last and the
+                ' -5th the first such weekday of the month.
+                ResultDate = ResultDate.AddDays(-7 * iIncrementalValue)
             End If
         Catch ex As System.Exception
         End Try
@@ -370,13 +373,14 @@ Public Class VRecurrence
     '* Purpose:	Returns the next occurrence of a recurrence event as a date
     '***************************************************************************************
     Public Shared Function GetRecurrenceStartDate(ByVal recurrenceInfo As RecurrenceInfo, Optional ByVal iYear As Integer = 0) As Object
-        ' When an end date was parsed, its value is returned in place of a computed date. Type 5
-        ' takes nth from the BYDAY prefix and type 6 takes it from BYSETPOS. All other types
-        ' return Date.MinValue. A month of 0 becomes January inside FindTheNthSpecificWeekday.
+        ' When the series ended (UNTIL) before iYear, its end date is returned in place of a
+        ' computed date. Type 5 takes nth from the BYDAY prefix and type 6 takes it from BYSETPOS.
+        ' All other types return Date.MinValue. A month of 0 becomes January inside
+        ' FindTheNthSpecificWeekday.
         If iYear = 0 Then iYear = Year(Now)
         Dim LastParse As Object = Nothing
         Dim Offset As Integer
-        If recurrenceInfo.PatternEndDate IsNot Nothing Then
+        If recurrenceInfo.PatternEndDate IsNot Nothing AndAlso recurrenceInfo.PatternEndDate.value.Year < iYear Then
             Return recurrenceInfo.PatternEndDate.value
         Else
             Select Case recurrenceInfo.lRecurType

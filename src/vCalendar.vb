@@ -49,8 +49,8 @@
     Public CurrentInstance As VDataSection = Nothing
     
     ''' <summary>
-    ''' Label picks which child sections count as events. Exceptions is appended to and never
-    ''' cleared here.
+    ''' Label picks which child sections count as events. Exceptions is cleared and refilled
+    ''' with the events.
     ''' </summary>
     Public Sub ParseSections(Optional ByVal LoadEvents As Boolean = True, Optional ByVal LoadTimeZones As Boolean = False, Optional ByVal Label As String = "VEVENT")
 
@@ -68,6 +68,7 @@
 
             'Reload events into collection
             Events = MyBase.GetSectionsMatching(Label)
+            Exceptions.Clear()
 
             'Customise the Master event and Exceptions
             If Events.Count > 1 Then
@@ -93,15 +94,15 @@
 
     'WARNING - does not delete RRULE
     Public Function RemoveRecurrenceExceptions() As Boolean
-        ' Always returns True. Removal errors are swallowed, and the Exceptions list still holds
-        ' the removed sections. Sections are removed under the "VEVENT" key whatever label was
-        ' parsed.
+        ' Returns False when an exception section was not found to remove. The Exceptions list
+        ' still holds the removed sections. Sections are removed under the "VEVENT" key whatever
+        ' label was parsed.
         Dim tmpResult As Boolean = True
 
         If Exceptions IsNot Nothing Then
             For Each tmpException As VDataSection In Exceptions
                 Try
-                    MyBase.RemoveSection(New KeyValuePair(Of String, VDataSection)("VEVENT", tmpException))
+                    If Not MyBase.RemoveSection(New KeyValuePair(Of String, VDataSection)("VEVENT", tmpException)) Then tmpResult = False
                 Catch ex As Exception
                 End Try
             Next
@@ -392,9 +393,9 @@
             If sBias.Length >= 4 Then
 
                 iHours = Integer.Parse(sOffset.Substring(iCharPos, 2))
-                ' Five or more characters after the sign means there is a separator in the third
-                ' position, which is skipped before the minutes are read.
-                If sBias.Length >= 5 Then 'Handle SHHMM and SHH:MM
+                ' A separator in the third position after the sign is skipped before the minutes
+                ' are read, so SHHMMSS keeps its minutes.
+                If sBias.Length >= 5 AndAlso Not Char.IsDigit(sBias(2)) Then 'Handle SHHMM and SHH:MM
                     iCharPos += 1
                 End If
                 iMins = Integer.Parse(sOffset.Substring(iCharPos + 2, 2))

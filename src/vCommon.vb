@@ -140,8 +140,9 @@ End Class
     ''' <summary>
     ''' The format is chosen from the shape. Eight characters is yyyyMMdd. With "-" or ":", 10
     ''' characters is a date, 16 runs to minutes and anything else to seconds. Otherwise it is
-    ''' yyyyMMddTHHmmss. The Kind already on value is kept. Always returns True: a failed parse
-    ''' shows only as value reset to DateTime.MinValue. A Nothing input throws before the Try.
+    ''' yyyyMMddTHHmmss, read with the Gregorian calendar and ":" whatever the culture. The Kind
+    ''' already on value is kept. A failed parse resets value to DateTime.MinValue and returns
+    ''' False. A Nothing input throws before the Try.
     ''' </summary>
     Public Shared Function ParseDate(ByVal sDateTimePart As String, ByRef value As DateTime) As Boolean
         Dim tmpResult As Boolean = True
@@ -166,10 +167,11 @@ End Class
         Try
 
             Dim dtKind As DateTimeKind = value.Kind
-            value = DateTime.ParseExact(sDateTimePart, sFormatString, Nothing)
+            value = DateTime.ParseExact(sDateTimePart, sFormatString, dtFormatInfo)
             value = DateTime.SpecifyKind(value, dtKind)
         Catch ex As Exception
             value = Nothing
+            tmpResult = False
         End Try
 
         Return tmpResult

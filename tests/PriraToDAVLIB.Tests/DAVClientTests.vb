@@ -98,14 +98,22 @@ Public Class DAVClientTests
         For Each sName As String In {"One", "Two", "Three"}
             created.Add(contacts.CreateItem(New VCard(sName, "Batch")).ItemId)
         Next
+        Dim named As New DAVItem(contacts.URI, "Batch & Four.vcf", New VCard("Four", "Batch").Serialise(False, True), "text/vcard")
+        Assert.Equal(DAVResult.Success, client.addDAVItem(named))
+        created.Add(named.ItemId)
         Try
             Assert.Equal(DAVResult.Success, client.getContactItems(contacts))
             Assert.All(created, Sub(id) Assert.Equal("", contacts.Items.Find(Function(i) i.ItemId = id).Data))
+            Dim nListed As Integer = contacts.Items.Count
 
             contacts.Items.Clear()
             Assert.Equal(DAVResult.Success, client.getContactItems(contacts, Nothing, True, 1))
             Assert.All(created, Sub(id) Assert.StartsWith("BEGIN:VCARD", contacts.Items.Find(Function(i) i.ItemId = id).Data))
             Assert.All(contacts.Items, Sub(i) Assert.StartsWith("BEGIN:VCARD", i.Data))
+
+            contacts.Items.Clear()
+            Assert.Equal(DAVResult.Success, client.getContactItems(contacts, Nothing, True, nListed - 1))
+            Assert.Equal(nListed, contacts.Items.Count)
 
             Dim oneItem As New List(Of String) From {created(1)}
             Assert.Equal(DAVResult.Success, client.getContactItems(contacts, oneItem, True))

@@ -17,6 +17,14 @@ Public Class DateTests
         Dim extended As New DateElements("2027-01-10")
         Assert.Null(extended.sOffset)
         Assert.Equal(New DateTime(2027, 1, 10), extended.value)
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Try
+            Assert.Equal(New DateTime(2027, 1, 10, 10, 0, 0), New DateElements("2027-01-10T10:00:00").value)
+            Assert.Equal("20270110T100000", VDataUtility.FormatVDataDate(New DateTime(2027, 1, 10, 10, 0, 0)))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -43,6 +43,8 @@ Public Class VDataSectionTests
         Assert.Equal("2", Assert.Single(vCard.GetValuesMatching("TEL", "HOME")).Value.Value)
         Assert.Equal("2", vCard.GetStringValue("TEL", ValueMatchType.AttributeMatch, "home"))
         Assert.Equal(2, vCard.GetValuesMatching("TEL").Count)
+        vCard.AppendToLastValue("3")
+        Assert.Equal("23", vCard.GetStringValue("TEL", ValueMatchType.AttributeMatch, "home"))
     End Sub
 
     <Fact>
@@ -53,6 +55,13 @@ Public Class VDataSectionTests
         Assert.Single(vCal.GetSectionsMatching("VEVENT"))
         Assert.Equal("Line1\nLine2", Assert.Single(vCal.GetSectionsMatching("VEVENT")(0).Value.GetValues()).Value.Value)
         Assert.Equal("Line1" & vbCrLf & "Line2", vCal.GetStringValue("VEVENT.SUMMARY"))
+        vCal.SetValue("VEVENT.LOCATION", "C:\new")
+        Assert.Equal("C:\new", vCal.GetStringValue("VEVENT.LOCATION"))
+        vCal.SetValue("VEVENT.VALARM.TRIGGER", "-PT15M")
+        Assert.Equal("-PT15M", vCal.GetStringValue("VEVENT.VALARM.TRIGGER"))
+        vCal.SetValue("VEVENT.ATTACH", "a", "FMTTYPE=text/plain")
+        vCal.SetValue("VEVENT.ATTACH", "b", "FMTTYPE=image/png")
+        Assert.Equal(2, vCal.GetSectionsMatching("VEVENT")(0).Value.GetValuesMatching("ATTACH").Count)
     End Sub
 
     <Fact>
@@ -89,14 +98,17 @@ Public Class VDataSectionTests
         Dim vEvent As New VDataSection("VEVENT")
         vEvent.AddValue("ATTACH", sLong)
         vEvent.AddValue("ATTACH", "")
+        vEvent.AddValue("LOCATION", "")
         vEvent.AddValue("DESCRIPTION", "one" & vbLf & "two")
         vEvent.AddValue("NOTE", "Grüße")
         Dim sText As String = vEvent.Serialise(True)
         Assert.Equal("BEGIN:VEVENT" & vbCrLf &
                      "ATTACH:" & New String("a"c, 78) & vbCrLf & vbTab & New String("b"c, 10) & vbCrLf &
+                     "LOCATION:" & vbCrLf &
                      "DESCRIPTION;ENCODING=QUOTED-PRINTABLE:one=0Atwo" & vbCrLf &
                      "NOTE;ENCODING=QUOTED-PRINTABLE:Gr=C3=BC=C3=9Fe" & vbCrLf &
                      "END:VEVENT" & vbCrLf, sText)
+        Assert.DoesNotContain("LOCATION", vEvent.Serialise(True, False))
         Dim vLoaded As New VDataSection("")
         vLoaded.Load(sText)
         Assert.Equal(sLong, vLoaded.GetStringValue("ATTACH"))

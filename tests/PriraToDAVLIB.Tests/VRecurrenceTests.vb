@@ -40,6 +40,7 @@ Public Class VRecurrenceTests
         Assert.Equal(New Date(2027, 3, 14), VRecurrence.GetRecurrenceStartDateFromRRule("FREQ=YEARLY;BYMONTH=3;BYDAY=2SU", 2027))
         Assert.Equal(New Date(2027, 11, 25), VRecurrence.GetRecurrenceStartDateFromRRule("FREQ=YEARLY;BYMONTH=11;BYDAY=TH;BYSETPOS=4", 2027))
         Assert.Equal(New Date(2027, 10, 31), VRecurrence.GetRecurrenceStartDateFromRRule("FREQ=YEARLY;BYMONTH=10;BYDAY=-1SU", 2027))
+        Assert.Equal(New Date(2005, 4, 3), VRecurrence.GetRecurrenceStartDateFromRRule("FREQ=YEARLY;BYMONTH=4;BYDAY=1SU;UNTIL=20061029T060000Z", 2005))
     End Sub
 
     <Fact>
@@ -47,6 +48,8 @@ Public Class VRecurrenceTests
         Assert.Equal(New Date(2005, 3, 9), VRecurrence.FindTheNthSpecificWeekday(2005, 3, 2, DayOfWeek.Wednesday))
         Assert.Equal(New Date(2005, 3, 30), VRecurrence.FindTheNthSpecificWeekday(2005, 3, -1, DayOfWeek.Wednesday))
         Assert.Equal(New Date(2005, 3, 23), VRecurrence.FindTheNthSpecificWeekday(2005, 3, -2, DayOfWeek.Wednesday))
+        Assert.Equal(New Date(2005, 2, 23), VRecurrence.FindTheNthSpecificWeekday(2005, 2, 5, DayOfWeek.Wednesday))
+        Assert.Equal(New Date(2005, 3, 2), VRecurrence.FindTheNthSpecificWeekday(2005, 3, 0, DayOfWeek.Wednesday))
     End Sub
 
 End Class
