@@ -546,11 +546,7 @@ Public Class DAVClient
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         iResult = davResponse.Result
 
-        If _davFolderType = DAVContainerType.Calendar Then
-            parseObjectState(davResponse, DAVContainerProps, _davFolderType)
-        Else
-            parseObjectState(davResponse, DAVContainerProps, _davFolderType)
-        End If
+        parseObjectState(davResponse, DAVContainerProps, _davFolderType)
 
         Return iResult
     End Function
@@ -959,7 +955,6 @@ Public Class DAVClient
         End If
 
         Dim davRequest As New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-        davRequest.Headers = davRequestHeaders.Serialise
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         iResult = davResponse.Result
 
@@ -999,7 +994,6 @@ Public Class DAVClient
 
 
         Dim davRequest As New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-        davRequest.Headers = davRequestHeaders.Serialise
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         iResult = davResponse.Result
 
@@ -1067,7 +1061,6 @@ Public Class DAVClient
 
             davRequestHeaders.AddEntry("Depth", "1", False)
             Dim davRequest As New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-            davRequest.Headers = davRequestHeaders.Serialise
             Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
             iResult = davResponse.Result
 
@@ -1082,7 +1075,6 @@ Public Class DAVClient
                 sBody = FormatItemPROPFINDRequest()
 
                 Dim davRequest As New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-                davRequest.Headers = davRequestHeaders.Serialise
                 Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
                 iResult = davResponse.Result
 
@@ -1105,7 +1097,6 @@ Public Class DAVClient
                             sBody = FormatMultiGetRequest(DAVFolder, ReportList)
 
                             davRequest = New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-                            davRequest.Headers = davRequestHeaders.Serialise
                             davResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
                             iResult = davResponse.Result
 
@@ -1133,7 +1124,6 @@ Public Class DAVClient
 
                 If Not String.IsNullOrEmpty(sBody) Then
                     davRequest = New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-                    davRequest.Headers = davRequestHeaders.Serialise
                     davResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
                     iResult = davResponse.Result
 
@@ -1155,7 +1145,6 @@ Public Class DAVClient
                 End If
 
                 Dim davRequest As New DAVHTTPRequest(Me, sRequest, DAVFolder.URI, davRequestHeaders.Serialise, sBody)
-                davRequest.Headers = davRequestHeaders.Serialise
                 Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
                 iResult = davResponse.Result
 
@@ -1214,7 +1203,6 @@ Public Class DAVClient
         Dim DAVURI As New DAVURI(targetItem.URI.Path & "/" & targetItem.ItemId)
 
         Dim davRequest As New DAVHTTPRequest(Me, "GET", DAVURI, CustomHeaders.Serialise, targetItem.Data)
-        davRequest.Headers = CustomHeaders.Serialise
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         iResult = davResponse.Result
 
@@ -1260,7 +1248,6 @@ Public Class DAVClient
         End If
 
         Dim davRequest As New DAVHTTPRequest(Me, "PUT", DAVURI, CustomHeaders.Serialise, NewItem.Data)
-        davRequest.Headers = CustomHeaders.Serialise
         Dim davResponse As DAVHTTPResponse = Me.IssueRequest(davRequest, RequestRedirections.AllowRedirections, 5)
         Dim iResult As DAVResult = davResponse.Result
 
@@ -1302,8 +1289,7 @@ Public Class DAVClient
     ''' none exists.
     ''' </summary>
     Public Function updateDAVItem(ByRef NewItem As DAVItem) As DAVResult
-        Dim iResult As DAVResult = addDAVItem(NewItem, True)
-        Return iResult
+        Return addDAVItem(NewItem, True)
     End Function
 
     ''' <summary>
@@ -1437,7 +1423,6 @@ Public Class DAVClient
         RequestSerialisation.AddEntry("Recipient", "mailto:" & sUserAddress, False)
 
         Dim DAVRequest As New DAVHTTPRequest(Me, "POST", SchedulingURL, RequestSerialisation.Serialise, sBody)
-        DAVRequest.Headers = RequestSerialisation.Serialise
         Dim DAVResponse As DAVHTTPResponse = IssueRequest(DAVRequest, RequestRedirections.AllowRedirections, 5)
         iResult = DAVResponse.Result
 
@@ -1457,7 +1442,6 @@ Public Class DAVClient
             RequestSerialisation.AddEntry("Depth", "1", False)
 
             DAVRequest = New DAVHTTPRequest(Me, "REPORT", SchedulingURL, RequestSerialisation.Serialise, sBody)
-            DAVRequest.Headers = RequestSerialisation.Serialise
             Dim DAVResponse2 As DAVHTTPResponse = IssueRequest(DAVRequest, RequestRedirections.AllowRedirections, 5)
             iResult = DAVResponse2.Result
             ' The free-busy-query reply is the VFREEBUSY calendar itself, not a schedule-response.

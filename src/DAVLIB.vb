@@ -120,7 +120,7 @@ Public Class DAVURI
             ' below cannot fail on a missing scheme.
             Protocol = m.Groups(2).Value
             Dim HostPart As String = m.Groups(4).Value
-            Dim Parts() As String = (HostPart.Split(":"))
+            Dim Parts() As String = HostPart.Split(":")
 
             ' The default port follows the scheme: 443 for https and 80 for anything else,
             ' including no scheme. An explicit port in the authority replaces it.
@@ -309,7 +309,7 @@ Public Class DAVContainer
         bSupportsTasks = False
         Try
             'Source URI
-            URI = New DAVURI((_FolderURL))
+            URI = New DAVURI(_FolderURL)
         Catch ex As Exception
             Throw ex
         End Try

@@ -122,7 +122,7 @@ Public Module VDataUtility
         ''' output is never wrapped.
         ''' </summary>
         Public Shared Function Encode(ByVal arrQPData() As Byte, Optional ByVal EncodeCRLF As Boolean = False) As String
-            Dim sResult As String, sHex As String
+            Dim sHex As String
             Dim i As Long
             Dim sbResult As New System.Text.StringBuilder
             Dim iLength As Integer = arrQPData.Length
@@ -146,8 +146,7 @@ Public Module VDataUtility
                         AppendEncodedChar(sbResult, arrQPData(i))
                 End Select
             Next
-            sResult = sbResult.ToString()
-            Return sResult
+            Return sbResult.ToString()
         End Function
 
         ''' <summary>

@@ -352,8 +352,7 @@ Public Class VDataSection
         ' One pass, so an escaped backslash is not read again: "x\ny\,z" becomes "x" CR-LF "y,z",
         ' and "c:\\new" becomes "c:\new".
         If sVal Is Nothing Then Return sVal
-        Dim sOutput As String = RegularExpressions.Regex.Replace(sVal, "\\([\\,n])", Function(m) If(m.Groups(1).Value = "n", vbCrLf, m.Groups(1).Value))
-        Return sOutput
+        Return RegularExpressions.Regex.Replace(sVal, "\\([\\,n])", Function(m) If(m.Groups(1).Value = "n", vbCrLf, m.Groups(1).Value))
     End Function
 
     Public Function GetStringValue(ByVal sLabel As String, Optional ByVal vMatchType As ValueMatchType = ValueMatchType.LabelOnly, Optional ByVal sAttributeStringMatch As String = Nothing, Optional ByVal bDecode As Boolean = True) As String
@@ -393,13 +392,9 @@ Public Class VDataSection
         ' True only means that a non-empty value was handed to Parse. The outcome of Parse is not
         ' reported.
         If vdVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(vdVal.Value) Then
-
-            If vdVal IsNot Nothing AndAlso Not String.IsNullOrEmpty(vdVal.Value) Then
-                dateElements = New DateElements()
-                dateElements.Parse(vdVal.Value)
-                bRtn = True
-            End If
-
+            dateElements = New DateElements()
+            dateElements.Parse(vdVal.Value)
+            bRtn = True
         End If
 
         Return bRtn
@@ -411,11 +406,11 @@ Public Class VDataSection
     Public Function StringContainsExtendedCharacters(ByVal sInput As String) As Boolean
 
         Dim bRtn As Boolean = False
-        For i As Long = 1 To Len(sInput)
+        For i As Integer = 1 To Len(sInput)
 
             ' This flags codes below 32 or above 128, except tab, LF and CR. Mid is 1-based, hence
             ' the loop from 1. An empty input returns False.
-            If (AscW(Mid(sInput, CInt(i), 1)) > 128 Or AscW(Mid(sInput, CInt(i), 1)) < 32) And AscW(Mid(sInput, CInt(i), 1)) <> 10 And AscW(Mid(sInput, CInt(i), 1)) <> 13 And AscW(Mid(sInput, CInt(i), 1)) <> 9 Then
+            If (AscW(Mid(sInput, i, 1)) > 128 Or AscW(Mid(sInput, i, 1)) < 32) And AscW(Mid(sInput, i, 1)) <> 10 And AscW(Mid(sInput, i, 1)) <> 13 And AscW(Mid(sInput, i, 1)) <> 9 Then
                 bRtn = True
                 Exit For
             End If
@@ -633,8 +628,7 @@ Public Class VDataSection
         End Sub
 
         Public Function GetAttributeAndValueBuffer() As String
-            Dim sVal As String = AttributeAndValueBuffer.ToString()
-            Return sVal
+            Return AttributeAndValueBuffer.ToString()
         End Function
 
         Public Sub Reset()

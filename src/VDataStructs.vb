@@ -379,7 +379,6 @@ Public Class VRecurrence
         ' FindTheNthSpecificWeekday.
         If iYear = 0 Then iYear = Year(Now)
         Dim LastParse As Object = Nothing
-        Dim Offset As Integer
         If recurrenceInfo.PatternEndDate IsNot Nothing AndAlso recurrenceInfo.PatternEndDate.value.Year < iYear Then
             Return recurrenceInfo.PatternEndDate.value
         Else
@@ -389,10 +388,9 @@ Public Class VRecurrence
                     ' in iYear.
                     LastParse = FindTheNthSpecificWeekday(iYear, CInt(recurrenceInfo.lMonthOfYear), recurrenceInfo.lNth, GetVCalDOWNumber(recurrenceInfo.sByDay))
                 Case 6 'VCAL_RECUR_YEARLY_REL
-                    Offset = CInt(recurrenceInfo.lInstance)
                     ' Example: FREQ=YEARLY;BYMONTH=11;BYDAY=TH;BYSETPOS=4 gives the fourth
                     ' Thursday of November.
-                    LastParse = FindTheNthSpecificWeekday(iYear, CInt(recurrenceInfo.lMonthOfYear), Offset, GetVCalDOWNumber(recurrenceInfo.sByDay))
+                    LastParse = FindTheNthSpecificWeekday(iYear, CInt(recurrenceInfo.lMonthOfYear), CInt(recurrenceInfo.lInstance), GetVCalDOWNumber(recurrenceInfo.sByDay))
                 Case Else
                     LastParse = Date.MinValue
             End Select

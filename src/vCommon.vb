@@ -16,16 +16,14 @@ End Class
     ''' ParseBiasFromOffset(..., False). The input Kind is ignored and the result is always Local.
     ''' </summary>
     Public Shared Function ToLocalTime(ByVal GMTTime As DateTime, ByVal LocalTimeZoneBias As Integer) As DateTime
-        Dim tmpDate = GMTTime.AddMinutes(LocalTimeZoneBias * -1)
-        Return DateTime.SpecifyKind(tmpDate, DateTimeKind.Local)
+        Return DateTime.SpecifyKind(GMTTime.AddMinutes(LocalTimeZoneBias * -1), DateTimeKind.Local)
     End Function
 
     ''' <summary>
     ''' Inverse of ToLocalTime: 12:00 with bias 300 gives 17:00, always marked Utc.
     ''' </summary>
     Public Shared Function ToUniversalTime(ByVal LocalTime As DateTime, ByVal LocalTimeZoneBias As Integer) As DateTime
-        Dim tmpDate = LocalTime.AddMinutes(LocalTimeZoneBias)
-        Return DateTime.SpecifyKind(tmpDate, DateTimeKind.Utc)
+        Return DateTime.SpecifyKind(LocalTime.AddMinutes(LocalTimeZoneBias), DateTimeKind.Utc)
     End Function
 
 End Class
@@ -178,8 +176,7 @@ End Class
     End Function
 
     Public Function ParseDate() As Boolean
-        Dim tmpResult As Boolean = ParseDate(sDateTimePart, value)
-        Return tmpResult
+        Return ParseDate(sDateTimePart, value)
     End Function
 End Class
 
