@@ -1173,7 +1173,7 @@ Public Class DAVClient
 
         If DAVFolderType = DAVContainerType.Directory Then
             ' Filter out non-Gal items
-            '  The iCloud server returns inconsistent results if bedewed with calendars and calendar groups
+            '  The iCloud server returns inconsistent results if presented with calendars and calendar groups
             ' This filter limits the scope to just GAL listings
 
             sBody &= "<A:filter>"
@@ -1350,7 +1350,6 @@ Public Class DAVClient
     ''' </summary>
     Public Function parseFreeBusyRequest(ByRef davResponse As DAVHTTPResponse, ByRef FreeBusyResponse As DAVFreeBusyResponse) As DAVResult
         Dim iResult As DAVResult = DAVResult.Failure
-        Dim bIsCollection As Boolean = False
 
         If Not String.IsNullOrEmpty(davResponse.Body) Then
             Dim xmlDoc As New XmlDocument

@@ -102,7 +102,7 @@ Public Module VDataUtility
 
     Public Class QuotedPrintable
 
-        Private Shared Sub AppendEncodedChar(ByVal SourceString As System.Text.StringBuilder, ByVal bSourceByte As Byte)
+        Private Shared Sub AppendEncodedChar(ByVal sbTarget As System.Text.StringBuilder, ByVal bSourceByte As Byte)
             ' Control bytes, space and bytes above 126 become "=" plus two uppercase hex digits,
             ' padded, so 10 becomes "=0A".
             If bSourceByte <= 32 Or bSourceByte > 126 Then
@@ -110,9 +110,9 @@ Public Module VDataUtility
                 If Len(sHex) = 1 Then
                     sHex = "0" & sHex
                 End If
-                SourceString.Append("=" & sHex)
+                sbTarget.Append("=" & sHex)
             Else
-                SourceString.Append(Chr(bSourceByte))
+                sbTarget.Append(Chr(bSourceByte))
             End If
         End Sub
 

@@ -472,10 +472,10 @@ Public Class VDataSection
 
                 If bWriteEmptyValues OrElse (Not bEmpty) Then
 
-                    Dim bNonCaledarVData As Boolean = (kv.Key = "ATTACH") 'Don't write an empty attachment
+                    Dim bIsAttach As Boolean = (kv.Key = "ATTACH") 'Don't write an empty attachment
 
                     ' ATTACH values with empty text are never written.
-                    If Not (bNonCaledarVData And bEmpty) Then
+                    If Not (bIsAttach And bEmpty) Then
 
                         sVData &= kv.Key
                         If Not String.IsNullOrEmpty(kv.Value.Attributes) Then sVData &= ";" & kv.Value.Attributes
@@ -491,7 +491,7 @@ Public Class VDataSection
                             Else
                                 sVData &= ":" & kv.Value.Value & vbCrLf
                             End If
-                        ElseIf bNonCaledarVData Then
+                        ElseIf bIsAttach Then
                             ' Only ATTACH values are folded.
                             sVData &= ":" & FoldString(kv.Value.Value) & vbCrLf
                         Else

@@ -284,7 +284,7 @@
             If sectionTZ IsNot Nothing Then
                 Try
                     vSection = sectionTZ.GetSectionsMatching(sSection).Item(0).Value
-                Catch exDaylight As Exception
+                Catch exSection As Exception
                 End Try
             End If
 
@@ -337,13 +337,13 @@
                 TimeZones = MyBase.GetSectionsMatching("VTIMEZONE")
             End If
 
-            Dim tmpBool As Boolean = True
+            Dim bIsNewZone As Boolean = True
 
             If bCheckIfExists Then
-                tmpBool = (GetTimeZoneById(vTZ.GetStringValue("TZID", ValueMatchType.LabelOnly, Nothing, True)) Is Nothing)
+                bIsNewZone = (GetTimeZoneById(vTZ.GetStringValue("TZID", ValueMatchType.LabelOnly, Nothing, True)) Is Nothing)
             End If
 
-            If tmpBool Then
+            If bIsNewZone Then
                 TimeZones.Add(New KeyValuePair(Of String, VDataSection)("VTIMEZONE", vTZ))
             Else
                 tmpResult = False
